@@ -54,6 +54,7 @@ Public Class DotblogDetailEntry
                 btnSubmit.Visible = False
                 btnPreview.Visible = False
             End If
+            EntryID = CInt(Records.dtrWD("datEntryID"))
             EntryTitle = CStr(Records.dtrWD("enEntryTitle"))
             lblTitle.Text = EntryTitle
             EntryText = CStr(Records.dtrWD("enEntryText"))

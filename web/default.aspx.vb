@@ -61,6 +61,7 @@ Public Class DotblogComment
                 btnSubmit.Visible = False
                 btnPreview.Visible = False
             End If
+            EntryID = CInt(oData.dtrWD("datEntryID"))
             EntryTitle = CType(oData.dtrWD("enEntryTitle"), String)
             lblTitle.Text = EntryTitle
         End While

@@ -186,7 +186,7 @@ Public Class Engine
                         Reader.GetValues(Row)
                         r.Rows.Add(Row)
                     End While
-                    For c As Integer = 0 To Reader.FieldCount - 1
+                    For Each c As Integer In Enumerable.Range(0, Reader.FieldCount)
                         r.Types.Add(ColumnType(Declared(c), r.Rows.Select(Function(x) x(c)).FirstOrDefault(Function(v) v IsNot DBNull.Value)))
                     Next
                     r.Count = If(r.IsQuery, r.Rows.Count, Math.Max(Reader.RecordsAffected, 0))

@@ -29,7 +29,7 @@ Public Class BravibexAuthorEdit
         Dim ID As String = Request.QueryString("AuthID")
         Try
             If Len(ID) < 1 Then 'Check for ID
-                Response.Redirect("Permissions.aspx?Case=7")
+                Response.Redirect("permissions.aspx?Case=7")
             End If
             If Request.Cookies("qPassword") Is Nothing Then 'Check for Password
                 Response.Redirect("default.aspx")

@@ -49,7 +49,7 @@ Public Class DotblogCategoryEdit
                 oData.OpenParameterSet()
                 oData.ExecuteDataUpdater()
             End If
-            Response.Redirect("CategoryAdmin.aspx")
+            Response.Redirect("categoryadmin.aspx")
         Catch ex As Exception
             lblErr.Text = "An error occured: " & ex.Message
         End Try

@@ -77,7 +77,7 @@ Public Class DotblogFileUpload
                     If Len(txtFolder.Text) < 1 Then
                         stFolder = ""
                     Else
-                        stFolder = txtFolder.Text & "\"
+                        stFolder = txtFolder.Text & Path.DirectorySeparatorChar
                     End If
 
                     Dim stTarget As String = Path.GetFullPath(stFilePath & stFolder & FN)

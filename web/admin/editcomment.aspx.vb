@@ -103,7 +103,7 @@ Public Class DotblogCommentEdit : Inherits System.Web.UI.Page
             "' WHERE datCommentsID = " & lblID.Text
             oData.OpenParameterSet()
             oData.ExecuteDataUpdater()
-            Response.Redirect("EditComments.aspx?Entry=" & strEntry)
+            Response.Redirect("editcomments.aspx?Entry=" & strEntry)
         Catch localException As System.Exception
             lblErr.Text = "An error occured: " & localException.Message
         End Try

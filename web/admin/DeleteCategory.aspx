@@ -1,0 +1,10 @@
+<%@ Page Language="C#" Inherits="BravibexCategoryDelete" %>
+<html><head><title>Delete category</title></head><body>
+<form runat="server">
+<p>Delete this category?</p>
+<p><asp:Label ID="lblID" runat="server" /></p>
+<p><asp:Button ID="btnYes" runat="server" Text="Yes" OnClick="btnYes_Click" />
+<asp:Button ID="btnNo" runat="server" Text="No" OnClick="btnNo_Click" /></p>
+<p><asp:Label ID="lblErr" runat="server" /></p>
+</form>
+</body></html>
