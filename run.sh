@@ -24,7 +24,7 @@ for _ in $(seq 120); do
 done
 WEBDATA=$(sed -n 's/.*key="WebData" value="\([^"]*\)".*/\1/p' web/Web.config)
 if [ "$1" = test ]; then
-  DOTBLOG_WEBDATA=$WEBDATA DOTBLOG_MAIL=$DATA/mail dotnet test tests -nologo
+  DOTBLOG_WEBDATA=$WEBDATA DOTBLOG_MAIL=$DATA/mail DOTBLOG_UPLOADS=$ROOT/web/uploads dotnet test tests -nologo
 else
   echo "The blog is at http://localhost:8080/"
   echo "First step: http://localhost:8080/admin/dotblogDBcreation.aspx with the connection string $WEBDATA"
