@@ -167,15 +167,7 @@ Public Class AdminPageTests
         Dim Target As String = Path.Combine(Environment.GetEnvironmentVariable("DOTBLOG_UPLOADS"), "files", Name)
         Directory.CreateDirectory(Path.GetDirectoryName(Target))
         Try
-            Dim Form As Page = Admin.Get("admin/dotblogUpload.aspx")
-            Dim Content As New MultipartFormDataContent
-            For Each Hidden As String In {"__VIEWSTATE", "__EVENTVALIDATION"}
-                Content.Add(New StringContent(Text.RegularExpressions.Regex.Match(Form.Body, "id=""" & Hidden & """ value=""([^""]*)""").Groups(1).Value), Hidden)
-            Next
-            Content.Add(New StringContent("files"), "txtFolder")
-            Content.Add(New StringContent("Upload"), "btnUpload")
-            Content.Add(New ByteArrayContent(Text.Encoding.UTF8.GetBytes("uploaded")), "MyFile", Name)
-            Assert.Contains("Your file uploaded sucessfully at server.", Admin.PostContent(Form.Path, Content).Body)
+            Assert.Contains("Your file uploaded sucessfully at server.", Admin.Upload(Admin.Get("admin/dotblogUpload.aspx"), "files", Name, "uploaded").Body)
             Assert.Equal("uploaded", File.ReadAllText(Target))
         Finally
             File.Delete(Target)

@@ -40,6 +40,18 @@ Public Class Browser
         Return PostContent(Prior.Path, New FormUrlEncodedContent(Values))
     End Function
 
+    ' Posts dotblogUpload.aspx's multipart form back with one file.
+    Public Function Upload(ByVal Form As Page, ByVal Folder As String, ByVal Name As String, ByVal Text As String) As Page
+        Dim Content As New MultipartFormDataContent
+        For Each Hidden As Match In Regex.Matches(Form.Body, "<input type=""hidden"" name=""(__\w+)"" id=""\w+"" value=""([^""]*)""")
+            Content.Add(New StringContent(WebUtility.HtmlDecode(Hidden.Groups(2).Value)), Hidden.Groups(1).Value)
+        Next
+        Content.Add(New StringContent(Folder), "txtFolder")
+        Content.Add(New StringContent("Upload"), "btnUpload")
+        Content.Add(New StringContent(Text), "MyFile", Name)
+        Return PostContent(Form.Path, Content)
+    End Function
+
     Public Function PostContent(ByVal Path As String, ByVal Content As HttpContent) As Page
         Return Answer(Path, Client.PostAsync(Path, Content).Result)
     End Function
