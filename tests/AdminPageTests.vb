@@ -178,7 +178,7 @@ Public Class AdminPageTests
     Public Sub SendTrackbackPingsReachesTheReceiver()
         Dim Sent As Page = Admin.Post(Admin.Get("admin/DotblogSendTBPings.aspx"), "btnPing=Ping", "txtTitle=Pinged title", "txtPost=http://localhost:8080/details.aspx?Entry=99", "txtExc=An excerpt", "txtTB1=http://localhost:8080/catchtrackback.aspx?Entry=" & Site.Entry, "txtTB2=", "txtTB3=", "txtTB4=")
         Assert.Contains("was successful", Sent.Body)
-        Assert.Equal({"Pinged title", "Dotblog"}, Db.Rows("SELECT tbTitle, tbBlogName FROM datTrackback WHERE tbURL = 'http://localhost:8080/details.aspx?Entry=99'")(0))
+        Assert.Equal({"Pinged title", "My Blog"}, Db.Rows("SELECT tbTitle, tbBlogName FROM datTrackback WHERE tbURL = 'http://localhost:8080/details.aspx?Entry=99'")(0))
     End Sub
 
 End Class
