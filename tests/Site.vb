@@ -30,10 +30,7 @@ Public Class Browser
 
     ' Posts Prior's form back with the fields ("name=value") and the button pressed.
     Public Function Post(ByVal Prior As Page, ByVal Button As String, ParamArray Fields As String()) As Page
-        Dim Values As New List(Of KeyValuePair(Of String, String))
-        For Each Hidden As Match In Regex.Matches(Prior.Body, "<input type=""hidden"" name=""(__\w+)"" id=""\w+"" value=""([^""]*)""")
-            Values.Add(New KeyValuePair(Of String, String)(Hidden.Groups(1).Value, WebUtility.HtmlDecode(Hidden.Groups(2).Value)))
-        Next
+        Dim Values As List(Of KeyValuePair(Of String, String)) = HiddenFields(Prior)
         For Each Field As String In Fields.Append(Button)
             Values.Add(New KeyValuePair(Of String, String)(Field.Split("="c)(0), Field.Substring(Field.IndexOf("="c) + 1)))
         Next
@@ -43,13 +40,18 @@ Public Class Browser
     ' Posts dotblogUpload.aspx's multipart form back with one file.
     Public Function Upload(ByVal Form As Page, ByVal Folder As String, ByVal Name As String, ByVal Text As String) As Page
         Dim Content As New MultipartFormDataContent
-        For Each Hidden As Match In Regex.Matches(Form.Body, "<input type=""hidden"" name=""(__\w+)"" id=""\w+"" value=""([^""]*)""")
-            Content.Add(New StringContent(WebUtility.HtmlDecode(Hidden.Groups(2).Value)), Hidden.Groups(1).Value)
+        For Each Hidden In HiddenFields(Form)
+            Content.Add(New StringContent(Hidden.Value), Hidden.Key)
         Next
         Content.Add(New StringContent(Folder), "txtFolder")
         Content.Add(New StringContent("Upload"), "btnUpload")
         Content.Add(New StringContent(Text), "MyFile", Name)
         Return PostContent(Form.Path, Content)
+    End Function
+
+    ' The form's hidden fields (__VIEWSTATE, __EVENTVALIDATION, ...), as a postback sends them.
+    Private Shared Function HiddenFields(ByVal Form As Page) As List(Of KeyValuePair(Of String, String))
+        Return Regex.Matches(Form.Body, "<input type=""hidden"" name=""(__\w+)"" id=""\w+"" value=""([^""]*)""").Select(Function(Hidden) New KeyValuePair(Of String, String)(Hidden.Groups(1).Value, WebUtility.HtmlDecode(Hidden.Groups(2).Value))).ToList()
     End Function
 
     Public Function PostContent(ByVal Path As String, ByVal Content As HttpContent) As Page

@@ -45,7 +45,8 @@ Module Program
                         Case &H10
                             Login(Message, Reply)
                         Case &H1
-                            Answer(Reply, Function() Db.Execute(Encoding.Unicode.GetString(Message, HeadersLength(Message), Message.Length - HeadersLength(Message)), Nothing), False)
+                            Dim Skip As Integer = HeadersLength(Message)
+                            Answer(Reply, Function() Db.Execute(Encoding.Unicode.GetString(Message, Skip, Message.Length - Skip), Nothing), False)
                         Case &H3
                             Rpc(Message, Reply)
                         Case &H6
