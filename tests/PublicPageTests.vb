@@ -10,8 +10,8 @@ Public Class PublicPageTests
         Me.Site = Site
     End Sub
 
-    Private Shared Function Comment(ByVal Visitor As Browser, ByVal Path As String, ByVal Text As String) As Page
-        Dim Fields As String() = {"txtName=Ann", "txtEmail=ann@example.com", "txtUrl=http://ann.example/", "txtComment=" & Text, "chkRemember=on"}
+    Private Shared Function Comment(ByVal Visitor As Browser, ByVal Path As String, ByVal Text As String, Optional ByVal Url As String = "http://ann.example/") As Page
+        Dim Fields As String() = {"txtName=Ann", "txtEmail=ann@example.com", "txtUrl=" & Url, "txtComment=" & Text, "chkRemember=on"}
         Dim Preview As Page = Visitor.Post(Visitor.Get(Path), "btnPreview=Preview", Fields)
         Assert.Contains("id=""btnSubmit""", Preview.Body)
         Return Visitor.Post(Preview, "btnSubmit=Post", Fields)
@@ -38,14 +38,16 @@ Public Class PublicPageTests
 
     <Fact>
     Public Sub DefaultShowsTheLatestEntryAndTakesItsComments()
+        Db.Rows("UPDATE datAuthor SET auSend = 1, auEmail = 'admin@example.com' WHERE auAuthor = 'Administrator'")
         Dim Latest As Integer = Db.AddEntry("Latest entry")
         Db.AddComment(Latest, "First to say so")
         Dim Shown As Page = New Browser().Get("default.aspx")
         Assert.Contains("Latest entry", Shown.Body)
         Assert.Contains("First to say so", Shown.Body)
 
-        Comment(New Browser, "default.aspx", "Said on the front page")
-        Assert.Equal(Latest, Db.Value("SELECT cmDatEntryID FROM datComments WHERE cmComment = 'Said on the front page'"))
+        Assert.Contains("Said on the front page", Comment(New Browser, "default.aspx", "Said on the front page", Url:="").Body)
+        Assert.Equal({Latest, ""}, Db.Rows("SELECT cmDatEntryID, cmURL FROM datComments WHERE cmComment = 'Said on the front page'").Single())
+        Assert.Equal(CInt(Db.Value("SELECT COUNT(*) FROM datAuthor WHERE auSend = 1")), Db.MailsWith("Said on the front page"))
     End Sub
 
     <Fact>

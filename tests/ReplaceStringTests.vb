@@ -9,6 +9,9 @@ Public Class ReplaceStringTests
     Public Sub EnterTextMakesLineBreaksAndApostrophesSafe()
         Assert.Equal("one<br />two<br />three", Replacer.EnterText("one" & vbCrLf & "two" & vbLf & "three"))
         Assert.Equal("it&#39;s <a href=""x"">a</a>", Replacer.EnterText("it's <a href=""x"">a</a>"))
+        Assert.Equal("", Replacer.EnterText(""))
+        Assert.Equal("", Replacer.EnterPreview(""))
+        Assert.Equal("", Replacer.EnterComment(Nothing))
     End Sub
 
     <Fact>
