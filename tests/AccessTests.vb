@@ -21,10 +21,10 @@ Public Class AccessTests
     Public Sub AContributorIsKeptOutOfThePagesAboveTheirLevel()
         Dim Carl As Browser = Contributor()
         Dim Expected As New Dictionary(Of String, String) From {
-            {"editentry.aspx?Entry=" & Site.Entry, "error.aspx"},
-            {"editcomment.aspx?Entry=" & Site.Entry & "&Comment=1", "error.aspx"},
-            {"antispam.aspx", "error.aspx"},
-            {"delTB.aspx?TBID=1", "error.aspx"},
+            {"editentry.aspx?Entry=" & Site.Entry, "permissions.aspx?Case=1"},
+            {"editcomment.aspx?Entry=" & Site.Entry & "&Comment=1", "permissions.aspx?Case=1"},
+            {"antispam.aspx", "permissions.aspx?Case=5"},
+            {"delTB.aspx?TBID=1", "permissions.aspx?Case=3"},
             {"checkSpam.aspx?Comment=1&Term=x", "permissions.aspx?Case=3"},
             {"DeleteCategory.aspx?cat=1", "permissions.aspx?Case=4"},
             {"addAuthor.aspx", "permissions.aspx?Case=6"},
@@ -42,7 +42,7 @@ Public Class AccessTests
         Dim Carl As Browser = Contributor()
         Dim Others As Integer = Db.AddEntry("Not Carl's")
         Dim Own As Integer = Db.AddEntry("Carl's", Author:="carl")
-        Assert.Equal("/admin/error.aspx", Carl.Get("admin/deleteentry.aspx?Entry=" & Others).Location)
+        Assert.Equal("/admin/permissions.aspx?Case=1", Carl.Get("admin/deleteentry.aspx?Entry=" & Others).Location)
         Assert.EndsWith("edit.aspx", Carl.Post(Carl.Get("admin/deleteentry.aspx?Entry=" & Own), "btnYes=Yes").Location)
         Assert.Empty(Db.Rows("SELECT * FROM datEntry WHERE datEntryID = @p0", Own))
         Assert.Single(Db.Rows("SELECT * FROM datEntry WHERE datEntryID = @p0", Others))
@@ -52,9 +52,7 @@ Public Class AccessTests
     Public Sub AStrangerNeverReachesAnAdminPage()
         Dim Stranger As New Browser
         For Each Path As String In {"edit.aspx", "DotblogAddEntry.aspx", "editentry.aspx?Entry=1", "deleteentry.aspx?Entry=1", "categoryadmin.aspx", "EditCategory.aspx?cat=1", "DeleteCategory.aspx?cat=1", "editcomments.aspx?Entry=1", "editcomment.aspx?Entry=1&Comment=1", "antispam.aspx", "checkSpam.aspx?Comment=1&Term=x", "trackbacks.aspx", "delTB.aspx?TBID=1", "authors.aspx", "addAuthor.aspx", "EditAuthor.aspx?AuthID=1", "DotblogBlogrollAdmin.aspx", "dotblogUpload.aspx", "DotblogSendTBPings.aspx"}
-            Dim Answer As Page = Stranger.Get("admin/" & Path)
-            Assert.Equal(302, Answer.Status)
-            Assert.Matches("^/admin/(default|error)\.aspx$", Answer.Location)
+            Assert.Equal("/admin/default.aspx", Stranger.Get("admin/" & Path).Location)
         Next
     End Sub
 

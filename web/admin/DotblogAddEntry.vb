@@ -145,6 +145,8 @@ Public Class DotblogAddEntry
                 "<blockquote>" & grabText & "</blockquote>"
             End If
 
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
 
             Response.Redirect("error.aspx")

@@ -35,6 +35,8 @@ Public Class DotblogCategoryEdit
                 lblOld.Text = oData.dtrWD("ctItem")
             End While
             oData.CloseBasicReader()
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             Response.Redirect("error.aspx")
         End Try

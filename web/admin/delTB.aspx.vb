@@ -65,6 +65,10 @@ Public Class DotblogTrackbackDelete
 
             lblID.Text = Server.HtmlEncode(strID)
 
+        Catch ex As System.Threading.ThreadAbortException
+
+            Throw
+
         Catch ex As Exception
 
             Response.Redirect("error.aspx")

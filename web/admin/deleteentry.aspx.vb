@@ -47,6 +47,8 @@ Public Class DotblogEntryDelete
                     End If
 
             End Select
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             Response.Redirect("error.aspx")
         End Try

@@ -35,6 +35,8 @@ Public Class DotblogFileUpload
             If oLogin.CheckUsers(stUser, stPass) = False Then
                 Response.Redirect("default.aspx")
             End If
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             Response.Redirect("error.aspx")
         End Try

@@ -69,6 +69,8 @@ Public Class DotblogCommentEdit : Inherits System.Web.UI.Page
                 End While
                 oData.CloseBasicReader()
             End If
+        Catch localAbort As System.Threading.ThreadAbortException
+            Throw
         Catch localException As Exception
             Response.Redirect("error.aspx")
         End Try

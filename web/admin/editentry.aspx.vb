@@ -92,6 +92,8 @@ Public Class DotblogEditEntry
                 End While
                 oData.CloseBasicReader()
             End If
+		Catch ex as System.Threading.ThreadAbortException
+			Throw
 		Catch ex as Exception
 			Response.Redirect("error.aspx")
 		End Try

@@ -127,6 +127,8 @@ Public Class DotblogSpamKiller
                     Response.Redirect("permissions.aspx?Case=5")
             End Select
 
+        Catch exc as System.Threading.ThreadAbortException
+            Throw
         Catch
             Response.Redirect("error.aspx")
         End Try
