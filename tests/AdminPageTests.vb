@@ -34,11 +34,11 @@ Public Class AdminPageTests
 
     <Fact>
     Public Sub AddEntryPreviewsSavesAndPingsATrackback()
-        Dim Fields As String() = {"txtTitle=Added entry", "txtEntry=Line one" & vbCrLf & "It's two", "txtExt=", "drdCategory=1", "txtTB=http://localhost:8080/catchtrackback.aspx?Entry=" & Site.Entry}
+        Dim Fields As String() = {"txtTitle=Added entry", "txtEntry=Line one" & vbCrLf & "It's two", "txtExt=", "drdCategory=1", "txtTB=http://localhost:8080/catchtrackback.aspx?Entry=" & Site.Entry & "&From=add"}
         Dim Preview As Page = Admin.Post(Admin.Get("admin/DotblogAddEntry.aspx"), "btnPreview=Preview", Fields)
         Assert.Contains("Line one<br />It's two", Preview.Body)
         Dim Saved As Page = Admin.Post(Preview, "btnSubmit=Save", Fields)
-        Assert.Contains("was successful", Saved.Body)
+        Assert.Contains("Entry=" & Site.Entry & "&amp;From=add was successful", Saved.Body)
         Dim Added As Integer = Db.Value("SELECT datEntryID FROM datEntry WHERE enEntryTitle = 'Added entry' AND enEntryText = 'Line one<br />It&#39;s two'")
         Assert.NotNull(Db.Value("SELECT datTrackbackID FROM datTrackback WHERE tbDatEntryID = @p0 AND tbURL LIKE @p1", Site.Entry, "%details.aspx?Entry=" & Added))
     End Sub
@@ -176,8 +176,9 @@ Public Class AdminPageTests
 
     <Fact>
     Public Sub SendTrackbackPingsReachesTheReceiver()
-        Dim Sent As Page = Admin.Post(Admin.Get("admin/DotblogSendTBPings.aspx"), "btnPing=Ping", "txtTitle=Pinged title", "txtPost=http://localhost:8080/details.aspx?Entry=99", "txtExc=An excerpt", "txtTB1=http://localhost:8080/catchtrackback.aspx?Entry=" & Site.Entry, "txtTB2=", "txtTB3=", "txtTB4=")
-        Assert.Contains("was successful", Sent.Body)
+        Dim Sent As Page = Admin.Post(Admin.Get("admin/DotblogSendTBPings.aspx"), "btnPing=Ping", "txtTitle=Pinged title", "txtPost=http://localhost:8080/details.aspx?Entry=99", "txtExc=An excerpt", "txtTB1=http://localhost:8080/catchtrackback.aspx?Entry=" & Site.Entry, "txtTB2=" & Db.Receiver("<?xml version=""1.0"" encoding=""utf-8""?><response><error>0</error></response>"), "txtTB3=", "txtTB4=")
+        Assert.Contains("Entry=" & Site.Entry & " was successful", Sent.Body)
+        Assert.Contains("Ping to http://localhost:8091/ was successful", Sent.Body)
         Assert.Equal({"Pinged title", "My Blog"}, Db.Rows("SELECT tbTitle, tbBlogName FROM datTrackback WHERE tbURL = 'http://localhost:8080/details.aspx?Entry=99'")(0))
     End Sub
 

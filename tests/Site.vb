@@ -108,6 +108,21 @@ Public Module Db
         Return Value("SELECT MAX(datCommentsID) FROM datComments")
     End Function
 
+    ' Another blog's trackback receiver on loopback: answers the next ping with Body; gives its URL.
+    Public Function Receiver(ByVal Body As String) As String
+        Dim Listener As New HttpListener
+        Listener.Prefixes.Add("http://localhost:8091/")
+        Listener.Start()
+        Listener.GetContextAsync().ContinueWith(Sub(Ping)
+                                                    Dim Bytes As Byte() = Text.Encoding.UTF8.GetBytes(Body)
+                                                    Ping.Result.Response.ContentLength64 = Bytes.Length
+                                                    Ping.Result.Response.OutputStream.Write(Bytes, 0, Bytes.Length)
+                                                    Ping.Result.Response.Close()
+                                                    Listener.Close()
+                                                End Sub)
+        Return "http://localhost:8091/"
+    End Function
+
     ' Mails in the mail server's maildir that hold the text.
     Public Function MailsWith(ByVal Text As String) As Integer
         Return Directory.GetFiles(Path.Combine(Environment.GetEnvironmentVariable("DOTBLOG_MAIL"), "new")).Count(Function(f) File.ReadAllText(f).Contains(Text))

@@ -82,17 +82,21 @@ Public Class DotblogAddEntry
 
         'send request and get response
         myHttpWebResponse = myHttpWebRequest.GetResponse()
+        Try
+            postData = New StreamReader(myHttpWebResponse.GetResponseStream(), Encoding.ASCII)
+            strResponse = postData.ReadToEnd()
 
-        postData = New StreamReader(myHttpWebResponse.GetResponseStream(), Encoding.ASCII)
-        strResponse = postData.ReadToEnd()
-
-        If Len(strResponse) < 1 Then
-            lblTB.Text = "TrackBack Ping to " & URL & " was successful"
-        Else
-            lblTB.Text = "TrackBack Ping to " & URL & " failed for the following reason : " & strResponse
-        End If
-        lblTB.Visible = True
-        postData.Close()
+            'an empty reply or the standard <error>0</error> status is a success
+            If Len(strResponse) < 1 OrElse InStr(strResponse, "<error>0</error>") > 0 Then
+                lblTB.Text = "TrackBack Ping to " & Server.HtmlEncode(URL) & " was successful"
+            Else
+                lblTB.Text = "TrackBack Ping to " & Server.HtmlEncode(URL) & " failed for the following reason : " & Server.HtmlEncode(strResponse)
+            End If
+            lblTB.Visible = True
+            postData.Close()
+        Finally
+            myHttpWebResponse.Close()
+        End Try
 
     End Sub
 

@@ -62,15 +62,20 @@ Partial Public Class DotblogSendTBPings
 
         ' Get trackback status in the form of XML
         response = CType(request.GetResponse(), System.Net.HttpWebResponse)
-        reader = New System.IO.StreamReader(response.GetResponseStream(), System.Text.Encoding.ASCII)
-        Dim result As String = reader.ReadToEnd()
-        If Len(result) < 1 Then
-            lblTB.Text = lblTB.Text & "TrackBack Ping to " & Server.HtmlEncode(URL) & " was successful<br />"
-        Else
-            lblTB.Text = lblTB.Text & "TrackBack Ping to " & Server.HtmlEncode(URL) & " failed for the following reason : " & Server.HtmlEncode(result) & "<br />"
-        End If
-        lblTB.Visible = True
-        reader.Close()
+        Try
+            reader = New System.IO.StreamReader(response.GetResponseStream(), System.Text.Encoding.ASCII)
+            Dim result As String = reader.ReadToEnd()
+            ' An empty reply or the standard <error>0</error> status is a success
+            If Len(result) < 1 OrElse InStr(result, "<error>0</error>") > 0 Then
+                lblTB.Text = lblTB.Text & "TrackBack Ping to " & Server.HtmlEncode(URL) & " was successful<br />"
+            Else
+                lblTB.Text = lblTB.Text & "TrackBack Ping to " & Server.HtmlEncode(URL) & " failed for the following reason : " & Server.HtmlEncode(result) & "<br />"
+            End If
+            lblTB.Visible = True
+            reader.Close()
+        Finally
+            response.Close()
+        End Try
 
     End Sub
 
