@@ -18,6 +18,12 @@ Public Class AdminPageTests
         Dim Again As Page = Admin.Post(Admin.Get("admin/dotblogDBcreation.aspx"), "btnDB=Create", "txtString=" & Environment.GetEnvironmentVariable("DOTBLOG_WEBDATA"))
         Assert.Contains("An error ocurred:", Again.Body)
         Assert.Contains("already exists", Again.Body)
+
+        Db.AddComment(Site.Entry, "Paged")
+        Db.Rows("INSERT INTO datTrackback(tbTitle, tbExcerpt, tbURL, tbBlogName, tbDatEntryID) VALUES('t', 'e', 'http://paged.example/', 'b', @p0)", Site.Entry)
+        For Each Procedure As String In {"getComments", "GetEntries", "GetTrackBacks"}
+            Assert.Contains(Site.Entry, Db.Paged(Procedure, 1000, 1).Select(Function(Row) CInt(Row(0))))
+        Next
     End Sub
 
     <Fact>

@@ -74,13 +74,20 @@ End Class
 ' The site's database, reached through the stand-in SQL Server as the site reaches it; values go in as @p0, @p1, ...
 Public Module Db
     Public Function Rows(ByVal Sql As String, ParamArray Values As Object()) As List(Of Object())
+        Return Run(Sql, Data.CommandType.Text, Values.Select(Function(v, i) New SqlParameter("@p" & i, v)).ToArray())
+    End Function
+
+    ' One page of a paging procedure (getComments, GetEntries, GetTrackBacks), as the site calls it.
+    Public Function Paged(ByVal Procedure As String, ByVal PageSize As Integer, ByVal PageNumber As Integer) As List(Of Object())
+        Return Run(Procedure, Data.CommandType.StoredProcedure, New SqlParameter("@PageSize", PageSize), New SqlParameter("@PageNumber", PageNumber))
+    End Function
+
+    Private Function Run(ByVal Sql As String, ByVal Type As Data.CommandType, ParamArray Parameters As SqlParameter()) As List(Of Object())
         Dim Result As New List(Of Object())
         Using Connection As New SqlConnection(Environment.GetEnvironmentVariable("DOTBLOG_WEBDATA"))
             Connection.Open()
-            Using Command As New SqlCommand(Sql, Connection)
-                For i As Integer = 0 To Values.Length - 1
-                    Command.Parameters.AddWithValue("@p" & i, Values(i))
-                Next
+            Using Command As New SqlCommand(Sql, Connection) With {.CommandType = Type}
+                Command.Parameters.AddRange(Parameters)
                 Using Reader As SqlDataReader = Command.ExecuteReader()
                     While Reader.Read()
                         Dim Row(Reader.FieldCount - 1) As Object

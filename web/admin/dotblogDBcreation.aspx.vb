@@ -15,10 +15,11 @@ Public Class DotblogdbCreator
 
         'Pass .Blog connection string value from TextBox control
         Dim DotblogConn As String = txtString.Text
+        Dim sqlConn As SqlConnection = Nothing
 
         Try
             'connect to SQL Server
-            Dim sqlConn As New SqlConnection(DotblogConn)
+            sqlConn = New SqlConnection(DotblogConn)
 
             'open connection
             sqlConn.Open()
@@ -206,8 +207,8 @@ Public Class DotblogdbCreator
             "datEntryID DESC END ELSE BEGIN SET " & _
             "ROWCOUNT @PageSize END SET ROWCOUNT " & _
             "@PageSize SELECT datEntryID, enEntryTitle " & _
-            "FROM vwGetComments WHERE datEntryID < " & _
-            "@LastID ORDER BY datEntryID DESC SET " & _
+            "FROM vwGetComments WHERE (@LastID IS NULL OR datEntryID < " & _
+            "@LastID) ORDER BY datEntryID DESC SET " & _
             "ROWCOUNT 0"
             cmd = New SqlCommand(SQLStr, sqlConn)
             cmd.ExecuteNonQuery()
@@ -226,7 +227,7 @@ Public Class DotblogdbCreator
             "@PageSize SELECT datEntryID, enEntryTitle, " & _
             "CASE WHEN enDraft <> 0 THEN '(Draft)' ELSE " & _
             "' ' END AS Draft FROM datEntry WHERE " & _
-            "datEntryID < @LastID ORDER BY datEntryID " & _
+            "(@LastID IS NULL OR datEntryID < @LastID) ORDER BY datEntryID " & _
             "DESC SET ROWCOUNT 0"
             cmd = New SqlCommand(SQLStr, sqlConn)
             cmd.ExecuteNonQuery()
@@ -244,7 +245,7 @@ Public Class DotblogdbCreator
             "END ELSE BEGIN  SET ROWCOUNT @PageSize " & _
             "END SET ROWCOUNT @PageSize SELECT " & _
             "DatEntryID, enEntryTitle FROM EditTrackbacks " & _
-            "WHERE datEntryID < @LastID ORDER BY " & _
+            "WHERE (@LastID IS NULL OR datEntryID < @LastID) ORDER BY " & _
             "datEntryID DESC SET ROWCOUNT 0"
             cmd = New SqlCommand(SQLStr, sqlConn)
             cmd.ExecuteNonQuery()
@@ -275,6 +276,8 @@ Public Class DotblogdbCreator
             lblResult.Text = "An error ocurred:  " & ex.Message
             lblResult.Visible = True 'Set visible.
 
+        Finally
+            If sqlConn IsNot Nothing Then sqlConn.Close()
         End Try
 
     End Sub
