@@ -10,8 +10,8 @@ Public Class PublicPageTests
         Me.Site = Site
     End Sub
 
-    Private Shared Function Comment(ByVal Visitor As Browser, ByVal Path As String, ByVal Text As String, Optional ByVal Url As String = "http://ann.example/") As Page
-        Dim Fields As String() = {"txtName=Ann", "txtEmail=ann@example.com", "txtUrl=" & Url, "txtComment=" & Text, "chkRemember=on"}
+    Private Shared Function Comment(ByVal Visitor As Browser, ByVal Path As String, ByVal Text As String, Optional ByVal Url As String = "http://ann.example/", Optional ByVal Name As String = "Ann") As Page
+        Dim Fields As String() = {"txtName=" & Name, "txtEmail=ann@example.com", "txtUrl=" & Url, "txtComment=" & Text, "chkRemember=on"}
         Dim Preview As Page = Visitor.Post(Visitor.Get(Path), "btnPreview=Preview", Fields)
         Assert.Contains("id=""btnSubmit""", Preview.Body)
         Return Visitor.Post(Preview, "btnSubmit=Post", Fields)
@@ -34,6 +34,9 @@ Public Class PublicPageTests
         Assert.Equal(1, Db.Rows("SELECT * FROM datComments WHERE cmDatEntryID = @p0 AND cmComment = 'Lovely post'", Site.Entry).Count)
         Assert.Equal(CInt(Db.Value("SELECT COUNT(*) FROM datAuthor WHERE auSend = 1")), Db.MailsWith("Lovely post"))
         Assert.Equal("Ann", Visitor.Cookie("cName"))
+
+        Comment(Visitor, "details.aspx?Entry=" & Site.Entry, "Said under a new name", Name:="Bo")
+        Assert.Equal("Bo", CStr(Db.Value("SELECT cmName FROM datComments WHERE cmComment = 'Said under a new name'")))
     End Sub
 
     <Fact>
@@ -44,6 +47,7 @@ Public Class PublicPageTests
         Dim Shown As Page = New Browser().Get("default.aspx")
         Assert.Contains("Latest entry", Shown.Body)
         Assert.Contains("First to say so", Shown.Body)
+        Assert.Contains("First to say so", New Browser().Get("details.aspx").Body)
 
         Assert.Contains("Said on the front page", Comment(New Browser, "default.aspx", "Said on the front page", Url:="").Body)
         Assert.Equal({Latest, ""}, Db.Rows("SELECT cmDatEntryID, cmURL FROM datComments WHERE cmComment = 'Said on the front page'").Single())

@@ -19,15 +19,15 @@ Public Class DotblogDetailEntry
     
 
     Public Sub Page_Load()
-        If Not (Request.Cookies("cName") Is Nothing) Then
-            ' Remembered cookie values are HTML-encoded before they go back into the form.
-            txtName.Text = Server.HtmlEncode(Request.Cookies("cName").Value)
+        If Not IsPostBack AndAlso Not (Request.Cookies("cName") Is Nothing) Then
+            ' Remembered cookie values fill the form on the first load; the TextBox encodes them.
+            txtName.Text = Request.Cookies("cName").Value
         End If
-        If Not (Request.Cookies("cEmail") Is Nothing) Then
-            txtEmail.Text = Server.HtmlEncode(Request.Cookies("cEmail").Value)
+        If Not IsPostBack AndAlso Not (Request.Cookies("cEmail") Is Nothing) Then
+            txtEmail.Text = Request.Cookies("cEmail").Value
         End If
-        If Not (Request.Cookies("cURL") Is Nothing) Then
-            txtUrl.Text = Server.HtmlEncode(Request.Cookies("cURL").Value)
+        If Not IsPostBack AndAlso Not (Request.Cookies("cURL") Is Nothing) Then
+            txtUrl.Text = Request.Cookies("cURL").Value
         End If
         ' A missing Entry parameter converts to 0 and shows the latest entry; non-numeric text
         ' throws here.

@@ -34,14 +34,14 @@ Public Class DotblogComment
     Protected WithEvents chkRemember As CheckBox
 
     Sub Page_Load()
-        If Not Request.Cookies("cName") Is Nothing Then
-            txtName.Text = Server.HtmlEncode(Request.Cookies("cName").Value)
+        If Not IsPostBack AndAlso Not Request.Cookies("cName") Is Nothing Then
+            txtName.Text = Request.Cookies("cName").Value
         End If
-        If Not Request.Cookies("cEmail") Is Nothing Then
-            txtEmail.Text = Server.HtmlEncode(Request.Cookies("cEmail").Value)
+        If Not IsPostBack AndAlso Not Request.Cookies("cEmail") Is Nothing Then
+            txtEmail.Text = Request.Cookies("cEmail").Value
         End If
-        If Not Request.Cookies("cURL") Is Nothing Then
-            txtUrl.Text = Server.HtmlEncode(Request.Cookies("cURL").Value)
+        If Not IsPostBack AndAlso Not Request.Cookies("cURL") Is Nothing Then
+            txtUrl.Text = Request.Cookies("cURL").Value
         End If
         EntryID = CInt(Request.QueryString("Entry"))
         If EntryID > 0 Then
