@@ -148,7 +148,9 @@ Public Class AdminPageTests
 
     <Fact>
     Public Sub AuthorsAreListedAddedAndEdited()
-        Assert.Contains("<a href=""EditAuthor.aspx?AuthID=1"">Administrator</a> Manager", Admin.Get("admin/authors.aspx").Body)
+        Dim List As String = Admin.Get("admin/authors.aspx").Body
+        Assert.Contains("<a href=""EditAuthor.aspx?AuthID=1"">Administrator</a> Manager", List)
+        Assert.DoesNotContain(">password<", List)
         Dim Fields As String() = {"txtUser=dora", "txtPass=pw", "txtConf=pw", "cboLevel=2", "txtEmail=dora@example.com", "chkSend=on"}
         Assert.EndsWith("authors.aspx", Admin.Post(Admin.Get("admin/addAuthor.aspx"), "btnAdd=Save", Fields).Location)
         Dim Dora As Object() = Db.Rows("SELECT datAuthorID, auLevel, auSend FROM datAuthor WHERE auAuthor = 'dora'")(0)

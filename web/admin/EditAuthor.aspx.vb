@@ -70,6 +70,7 @@ Public Class BravibexAuthorEdit
                         txtEmail.Text = ""
                     End If
                 End While
+                oData.CloseBasicReader()
             End If
         Catch ex As System.Threading.ThreadAbortException
             Throw
@@ -94,7 +95,7 @@ Public Class BravibexAuthorEdit
                 lblRequired.Visible = True
                 Exit Sub
             End If
-            If Len(pEmail) > 1 Then
+            If Len(pEmail) > 0 Then
                 oData.SQLString = "UPDATE datAuthor SET auAuthor='" & _
                 Replace(pAuth, "'", "''") & "', auPassword='" & _
                 Replace(pPass, "'", "''") & "', auLevel=" & _

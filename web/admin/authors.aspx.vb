@@ -37,7 +37,7 @@ Public Class DotblogAuthorList
             End If
 
             lblUser.Text = HttpUtility.HtmlEncode(strCookieAuth)
-            lblPass.Text = HttpUtility.HtmlEncode(strCookiePass)
+            lblPass.Text = "********"
 
             clWD.SQLString = "SELECT * FROM vwGetAuthors"
 

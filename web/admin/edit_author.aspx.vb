@@ -99,7 +99,7 @@ Public Class DotblogAuthorAdd
                 End If
 
                 'It seems ok, there is a name password and level
-                If Len(sEmail) > 1 Then
+                If Len(sEmail) > 0 Then
                     'With an email address
                     oData.SQLString = "INSERT INTO datAuthor(auAuthor, auPassword, auLevel, auSend, auEmail) VALUES('" & Replace(sUserid, "'", "''") & "', '" & Replace(sPassword, "'", "''") & "', " & iLevel & ", " & iSend & ", '" & Replace(sEmail, "'", "''") & "')"
                 Else
