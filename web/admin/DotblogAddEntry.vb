@@ -232,11 +232,11 @@ Public Class DotblogAddEntry
             'add to database
             If Len(txtExt.Text) < 1 Then
                 oData.SQLString = "Insert into datEntry(enEntryTitle, enEntryText, enAuthor, enDate, enDatCategoryID, enTop, enDraft) " & _
-                 "VALUES('" & strTitle & "', '" & strEntry & "', '" & strAuthor.Replace("'", "''") & "', '" & datDate & "', " & strCategory & ", " & intTop & ", " & intDraft & ")"
+                 "VALUES('" & strTitle & "', '" & strEntry & "', '" & strAuthor.Replace("'", "''") & "', '" & datDate.ToString("s") & "', " & strCategory & ", " & intTop & ", " & intDraft & ")"
             Else
                 strExtend = oReplace.EnterText(txtExt.Text)
                 oData.SQLString = "Insert into datEntry(enEntryTitle, enEntryText, enExtended, enAuthor, enDate, enDatCategoryID, enTop, enDraft) " & _
-                 "VALUES('" & strTitle & "', '" & strEntry & "', '" & strExtend & "', '" & strAuthor.Replace("'", "''") & "', '" & datDate & "', " & strCategory & ", " & intTop & ", " & intDraft & ")"
+                 "VALUES('" & strTitle & "', '" & strEntry & "', '" & strExtend & "', '" & strAuthor.Replace("'", "''") & "', '" & datDate.ToString("s") & "', " & strCategory & ", " & intTop & ", " & intDraft & ")"
             End If
 
             oData.OpenParameterSet()
