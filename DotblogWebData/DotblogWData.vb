@@ -51,7 +51,10 @@ Public Class DotblogWData
     Public Sub ExecuteDataUpdater()
         ' Also needs OpenParameterSet first; opens and closes its own connection.
         ConnWD.Open()
-        adocWD.ExecuteNonQuery()
-        ConnWD.Close()
+        Try
+            adocWD.ExecuteNonQuery()
+        Finally
+            ConnWD.Close()
+        End Try
     End Sub
 End Class
