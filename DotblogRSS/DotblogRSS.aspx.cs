@@ -35,35 +35,41 @@ public class DotblogRSS : System.Web.UI.Page
         myConnection.SQLString = "SELECT TOP 30 * from vwBlogOutput";
         myConnection.OpenBasicReader();
 
-        while (myConnection.dtrWD.Read())
+        try
         {
-            string rssDescription;
+            while (myConnection.dtrWD.Read())
+            {
+                string rssDescription;
 
-            // Columns are read by position (0 id, 1 text, 2 title, 4 date, 5 author), so they
-            // depend on the column order of vwBlogOutput. GetString throws on a NULL value.
-            string rssTitle = myConnection.dtrWD.GetString(2);
-            rssDescription = myConnection.dtrWD.GetString(1);
+                // Columns are read by position (0 id, 1 text, 2 title, 4 date, 5 author), so they
+                // depend on the column order of vwBlogOutput. GetString throws on a NULL value.
+                string rssTitle = myConnection.dtrWD.GetString(2);
+                rssDescription = myConnection.dtrWD.GetString(1);
 
-            rssWriter.WriteStartElement("item"); //each item
+                rssWriter.WriteStartElement("item"); //each item
 
-            rssWriter.WriteElementString("title", rssTitle);
+                rssWriter.WriteElementString("title", rssTitle);
 
-            rssWriter.WriteElementString("author", "(" + myConnection.dtrWD.GetString(5) + ")");
+                rssWriter.WriteElementString("author", "(" + myConnection.dtrWD.GetString(5) + ")");
 
-            rssWriter.WriteElementString("description", rssDescription);
+                rssWriter.WriteElementString("description", rssDescription);
 
-            // BlogURL is joined directly, so it must end with "/"; entry 42 becomes BlogURL +
-            // "details.aspx?entry=42".
-            rssWriter.WriteElementString("link", System.Configuration.ConfigurationSettings.AppSettings["BlogURL"] + "details.aspx?entry=" + myConnection.dtrWD.GetInt32(0).ToString());
+                // BlogURL is joined directly, so it must end with "/"; entry 42 becomes BlogURL +
+                // "details.aspx?entry=42".
+                rssWriter.WriteElementString("link", System.Configuration.ConfigurationSettings.AppSettings["BlogURL"] + "details.aspx?entry=" + myConnection.dtrWD.GetInt32(0).ToString());
 
-            // The "R" format gives the RFC 1123 date form that RSS pubDate uses, but it appends
-            // "GMT" without converting the stored time.
-            rssWriter.WriteElementString("pubDate", myConnection.dtrWD.GetDateTime(4).ToString("R"));
+                // The "R" format gives the RFC 1123 date form that RSS pubDate uses, but it appends
+                // "GMT" without converting the stored time.
+                rssWriter.WriteElementString("pubDate", myConnection.dtrWD.GetDateTime(4).ToString("R"));
 
-            rssWriter.WriteEndElement(); //close the item element
+                rssWriter.WriteEndElement(); //close the item element
+            }
         }
-        //close the database connection
-        myConnection.CloseBasicReader();
+        finally
+        {
+            //close the database connection
+            myConnection.CloseBasicReader();
+        }
 
         rssWriter.WriteEndElement(); //close the channel element
 
