@@ -20,22 +20,25 @@ Public Class DotblogSend
         oData.SQLString = "SELECT auSend, auEmail FROM datAuthor WHERE auSend = 1"
         oData.OpenBasicReader()
 
-        While oData.dtrWD.Read
+        Try
+            While oData.dtrWD.Read
 
-            ' The commenter's address is the sender, so an author's reply goes straight to the
-            ' commenter.
-            NewMessage = New MailMessage(CommentFrom, oData.dtrWD.Item("auEmail").ToString)
-            NewMessage.Subject = "Blog Comment for " & ConfigurationManager.AppSettings("BlogName") & " - " & PostName
-            NewMessage.Body = EmailBody
-            NewMessage.IsBodyHtml = True
-            Mailer = New SmtpClient
-            Mailer.Send(NewMessage)
-            NewMessage = Nothing
+                ' The commenter's address is the sender, so an author's reply goes straight to the
+                ' commenter.
+                NewMessage = New MailMessage(CommentFrom, oData.dtrWD.Item("auEmail").ToString)
+                NewMessage.Subject = "Blog Comment for " & ConfigurationManager.AppSettings("BlogName") & " - " & PostName
+                NewMessage.Body = EmailBody
+                NewMessage.IsBodyHtml = True
+                Mailer = New SmtpClient
+                Mailer.Send(NewMessage)
+                NewMessage = Nothing
 
-        End While
-        ' oData is reused by every method here, so its reader is closed before the next query sets
-        ' SQLString.
-        oData.CloseBasicReader()
+            End While
+        Finally
+            ' oData is reused by every method here, so its reader is closed before the next query sets
+            ' SQLString.
+            oData.CloseBasicReader()
+        End Try
 
 
     End Sub
@@ -51,20 +54,23 @@ Public Class DotblogSend
         oData.SQLString = "SELECT auSend, auEmail FROM datAuthor WHERE auSend = 1"
         oData.OpenBasicReader()
 
-        While oData.dtrWD.Read
+        Try
+            While oData.dtrWD.Read
 
-            ' A trackback carries no email address, so each author's own address is both sender
-            ' and recipient.
-            NewMessage = New MailMessage(oData.dtrWD.Item("auEmail").ToString, oData.dtrWD.Item("auEmail").ToString)
-            NewMessage.Subject = "New Trackback to " & ConfigurationManager.AppSettings("BlogName")
-            NewMessage.Body = EmailBody
-            NewMessage.IsBodyHtml = True
-            Mailer = New SmtpClient
-            Mailer.Send(NewMessage)
-            NewMessage = Nothing
+                ' A trackback carries no email address, so each author's own address is both sender
+                ' and recipient.
+                NewMessage = New MailMessage(oData.dtrWD.Item("auEmail").ToString, oData.dtrWD.Item("auEmail").ToString)
+                NewMessage.Subject = "New Trackback to " & ConfigurationManager.AppSettings("BlogName")
+                NewMessage.Body = EmailBody
+                NewMessage.IsBodyHtml = True
+                Mailer = New SmtpClient
+                Mailer.Send(NewMessage)
+                NewMessage = Nothing
 
-        End While
-        oData.CloseBasicReader()
+            End While
+        Finally
+            oData.CloseBasicReader()
+        End Try
 
 
     End Sub
