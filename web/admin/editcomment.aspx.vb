@@ -59,15 +59,18 @@ Public Class DotblogCommentEdit : Inherits System.Web.UI.Page
                 'Get data from the comment for editing
                 oData.SQLString = "SELECT * FROM datComments WHERE datCommentsID=" & CInt(strComment)
                 oData.OpenBasicReader()
-                While oData.dtrWD.Read
-                    lblAuthor.Text = oData.dtrWD("cmName")
-                    lblID.Text = oData.dtrWD("datCommentsID")
-                    lblEntry.Text = oData.dtrWD("cmDatEntryID")
-                    strTemp = oData.dtrWD("cmComment")
-                    strTemp = oReplace.GetText(strTemp)
-                    txtEntry.Text = strTemp
-                End While
-                oData.CloseBasicReader()
+                Try
+                    While oData.dtrWD.Read
+                        lblAuthor.Text = oData.dtrWD("cmName")
+                        lblID.Text = oData.dtrWD("datCommentsID")
+                        lblEntry.Text = oData.dtrWD("cmDatEntryID")
+                        strTemp = oData.dtrWD("cmComment")
+                        strTemp = oReplace.GetText(strTemp)
+                        txtEntry.Text = strTemp
+                    End While
+                Finally
+                    oData.CloseBasicReader()
+                End Try
             End If
         Catch localAbort As System.Threading.ThreadAbortException
             Throw
