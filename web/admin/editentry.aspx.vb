@@ -3,9 +3,9 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Data.SqlClient
 Imports System.Web.Mail
-Imports Dotblog.Admin.SqlData
-Imports Dotblog.Admin.StringReplacement
-Imports Dotblog.Admin.SecCheck
+Imports DotblogWebData
+Imports DotblogReplaceString
+Imports DotblogBlogSecurity
 
 Public Class DotblogEditEntry
 
