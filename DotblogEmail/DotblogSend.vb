@@ -8,7 +8,6 @@ Public Class DotblogSend
 
     Public Sub SendComment(ByVal CommentFrom As String, ByVal CommenterName As String, ByVal CommentText As String, ByVal CommentURL As String, ByVal EntryID As Integer, ByVal PostName As String, ByVal IPAddress As String)
 
-        Dim MailObj As New SmtpClient
         Dim EmailBody As String
         Dim NewMessage As MailMessage
         Dim Mailer As SmtpClient
