@@ -24,11 +24,11 @@ Public Class BravibexCatchTrackback
                 EntryNo = CInt(Request.QueryString.Item("entry"))
 
                 If Request.Params.Item("title") IsNot Nothing Then
-                    ParamTB_title = Request.Params.Item("title").ToString
+                    ParamTB_title = Request.Params.Item("title")
                 End If
                 If Request.Params.Item("excerpt") IsNot Nothing Then
 
-                    ParamTB_excerpt = Request.Params.Item("excerpt").ToString
+                    ParamTB_excerpt = Request.Params.Item("excerpt")
 
                 End If
                 If Request.Params.Item("url") IsNot Nothing Then
@@ -39,7 +39,7 @@ Public Class BravibexCatchTrackback
 
                 If Request.Params.Item("blog_name") IsNot Nothing Then
 
-                    ParamTB_blog_name = Request.Params.Item("blog_name").ToString
+                    ParamTB_blog_name = Request.Params.Item("blog_name")
 
                 End If
 

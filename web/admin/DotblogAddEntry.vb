@@ -104,8 +104,8 @@ Public Class DotblogAddEntry
     Public Sub Page_Load()
 
         Dim oSecurity As New DotblogbSecurity()
-        Dim grabText As String = CType(Request.QueryString("text"), String)
-        Dim grablink As String = CType(Request.QueryString("link_href"), String)
+        Dim grabText As String = Request.QueryString("text")
+        Dim grablink As String = Request.QueryString("link_href")
         Dim strPassword As String
         Dim strName As String
 
@@ -203,7 +203,7 @@ Public Class DotblogAddEntry
         Dim strTitle As String = txtTitle.Text
         Dim strEntry As String = txtEntry.Text
         Dim strExtend As String
-        Dim datDate As DateTime = DateTime.Parse(Now, DateTimeFormatInfo.CurrentInfo)
+        Dim datDate As DateTime = Now
         Dim strCategory As String = drdCategory.SelectedItem.Value
         Dim intDraft As Integer = 0
         Dim intTop As Integer = 0
