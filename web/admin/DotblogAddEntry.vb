@@ -56,7 +56,7 @@ Public Class DotblogAddEntry
 
         Dim myHttpWebRequest As HttpWebRequest
         Dim myHttpWebResponse As HttpWebResponse
-        Dim postData As StreamReader
+        Dim responseReader As StreamReader
         Dim postOutput As String
         Dim byteData As Byte()
         Dim postStream As Stream
@@ -83,8 +83,8 @@ Public Class DotblogAddEntry
         'send request and get response
         myHttpWebResponse = myHttpWebRequest.GetResponse()
         Try
-            postData = New StreamReader(myHttpWebResponse.GetResponseStream(), Encoding.ASCII)
-            strResponse = postData.ReadToEnd()
+            responseReader = New StreamReader(myHttpWebResponse.GetResponseStream(), Encoding.ASCII)
+            strResponse = responseReader.ReadToEnd()
 
             'an empty reply or the standard <error>0</error> status is a success
             If Len(strResponse) < 1 OrElse InStr(strResponse, "<error>0</error>") > 0 Then
@@ -93,7 +93,7 @@ Public Class DotblogAddEntry
                 lblTB.Text = "TrackBack Ping to " & Server.HtmlEncode(URL) & " failed for the following reason : " & Server.HtmlEncode(strResponse)
             End If
             lblTB.Visible = True
-            postData.Close()
+            responseReader.Close()
         Finally
             myHttpWebResponse.Close()
         End Try

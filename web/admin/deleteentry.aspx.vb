@@ -12,11 +12,11 @@ Public Class DotblogEntryDelete
     Protected WithEvents btnNo As Button
     Protected WithEvents lblErr As Label
     Sub Page_Load()
-        Dim intCheck As Boolean
-        Dim CatID As String
-        CatID = Request.QueryString("Entry")
+        Dim blnCheck As Boolean
+        Dim strEntry As String
+        strEntry = Request.QueryString("Entry")
         Try
-            lblID.Text = Server.HtmlEncode(CatID)
+            lblID.Text = Server.HtmlEncode(strEntry)
             If Request.Cookies("qPassword") Is Nothing Then
                 Response.Redirect("default.aspx")
             End If
@@ -29,8 +29,8 @@ Public Class DotblogEntryDelete
             Dim strPassword As String = Request.Cookies("qPassword").Value
             Dim intPerms As Integer
 
-            intCheck = oLogin.CheckUsers(strName, strPassword)
-            If Not intCheck Then
+            blnCheck = oLogin.CheckUsers(strName, strPassword)
+            If Not blnCheck Then
                 Response.Redirect("default.aspx")
             End If
             intPerms = oLogin.CheckPermissions(strName)
@@ -38,11 +38,11 @@ Public Class DotblogEntryDelete
             Select Case intPerms
 
                 Case 1
-                    If Not oLogin.CheckUnitPermissions(CatID, strName) Then
+                    If Not oLogin.CheckUnitPermissions(strEntry, strName) Then
                         Response.Redirect("permissions.aspx?Case=" & intPerms)
                     End If
                 Case 2
-                    If Not oLogin.CheckUnitPermissions(CatID, strName) Then
+                    If Not oLogin.CheckUnitPermissions(strEntry, strName) Then
                         Response.Redirect("permissions.aspx?Case=" & intPerms)
                     End If
 

@@ -49,7 +49,7 @@ Public Class DotblogFileUpload
         Dim stFolder As String
         Dim stPass As String
         Dim stUser As String
-        Dim bPerms As Integer
+        Dim intPerms As Integer
 
         FullPath = MyFile.PostedFile.FileName
         FN = Path.GetFileName(FullPath)
@@ -70,9 +70,9 @@ Public Class DotblogFileUpload
                 Response.Redirect("default.aspx")
             End If
 
-            bPerms = oLogin.CheckPermissions(stUser)
+            intPerms = oLogin.CheckPermissions(stUser)
 
-            Select Case bPerms
+            Select Case intPerms
                 Case 1, 2
                     Response.Redirect("permissions.aspx?Case=3")
                 Case Else
